@@ -2003,13 +2003,14 @@ Public Class Form1
 
     ''' <summary>
     ''' Returns the first word after the first colon of the first line starting with the key and ":"
-    ''' or " :", ignoring case. Example: "Copied : 12 files" gives "12". No matching line gives "".
+    ''' or " :", ignoring case, once the "[HH:mm:ss]" that AppendLog adds is passed. Example:
+    ''' "[10:00:00] Copied : 12 files" gives "12". No matching line gives "".
     ''' </summary>
     Private Function BuscarValorResumen(log As String, clave As String) As String
         Using sr As New StringReader(log)
             Dim linea As String = sr.ReadLine()
             Do While linea IsNot Nothing
-                Dim t As String = linea.Trim()
+                Dim t As String = If(linea.StartsWith("["), linea.Substring(linea.IndexOf("]") + 1), linea).Trim()
                 If t.StartsWith(clave & " :", StringComparison.OrdinalIgnoreCase) OrElse t.StartsWith(clave & ":", StringComparison.OrdinalIgnoreCase) Then
                     Dim partes As String() = t.Split(":"c)
                     If partes.Length >= 2 Then
