@@ -7,8 +7,9 @@ Module Program
 
     Function Main(args As String()) As Integer
         Dim registro As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "net-connections.txt")
-        If args.Length = 4 AndAlso args(0).ToLowerInvariant() = "use" AndAlso args(1).StartsWith("\\") AndAlso args(2).ToLowerInvariant().StartsWith("/user:") Then
-            File.AppendAllText(registro, args(1) & " " & args(2).Substring(6) & Environment.NewLine)
+        ' Mono splits a quoted "\\server\share" as a shell would, into \server\share.
+        If args.Length = 4 AndAlso args(0).ToLowerInvariant() = "use" AndAlso args(1).StartsWith("\") AndAlso args(2).ToLowerInvariant().StartsWith("/user:") Then
+            File.AppendAllText(registro, "\\" & args(1).TrimStart("\"c) & " " & args(2).Substring(6) & Environment.NewLine)
             Console.WriteLine("The command completed successfully.")
             Return 0
         End If

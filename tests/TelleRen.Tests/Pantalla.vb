@@ -31,12 +31,13 @@ Public Module Pantalla
         pendientes.Add(Sub()
                            Carpeta = Path.Combine(Path.GetTempPath(), "telleren-" & Guid.NewGuid().ToString("N"))
                            Directory.CreateDirectory(Carpeta)
-                           If Directory.Exists(Junto("PerfilesRobocopy")) Then Directory.Delete(Junto("PerfilesRobocopy"), True)
-                           File.Delete(Junto("programador.json"))
+                           Limpiar()
                            Try
                                If preparar IsNot Nothing Then preparar()
                                Using f As New Form1()
                                    f.Show()
+                                   ' What a window manager does for the maximized window; Xvfb has none.
+                                   f.Bounds = Screen.PrimaryScreen.WorkingArea
                                    Application.DoEvents()
                                    Try
                                        prueba(f)
@@ -48,11 +49,19 @@ Public Module Pantalla
                                fallo = ExceptionDispatchInfo.Capture(ex)
                            Finally
                                Directory.Delete(Carpeta, True)
+                               Limpiar()
                                hecho.Set()
                            End Try
                        End Sub)
         hecho.Wait()
         If fallo IsNot Nothing Then fallo.Throw()
+    End Sub
+
+    ''' <summary>Removes what Form1 keeps next to the program.</summary>
+    Private Sub Limpiar()
+        If Directory.Exists(Junto("PerfilesRobocopy")) Then Directory.Delete(Junto("PerfilesRobocopy"), True)
+        File.Delete(Junto("programador.json"))
+        File.Delete(Junto("robocopy.log"))
     End Sub
 
     ''' <summary>A path next to the program, where Form1 keeps its profiles and tasks.</summary>
@@ -105,35 +114,41 @@ Public Module Pantalla
     End Sub
 
     ''' <summary>
-    ''' Clicks, answers with OK the message box or dialog that the click opens (a folder or file
-    ''' dialog gets the given path first) and returns the message's text or the dialog's title.
+    ''' Clicks, then answers with OK each message box or dialog that the click opens (a folder or
+    ''' file dialog gets the given path first) until as many as asked for are answered, and returns
+    ''' the messages' texts and the dialogs' titles.
     ''' </summary>
-    Public Function Responder(f As Form1, boton As String, Optional ruta As String = Nothing) As String
-        Dim visto As String = Nothing
+    Public Function Responder(f As Form1, boton As String, Optional ruta As String = Nothing, Optional ventanas As Integer = 1) As List(Of String)
+        Dim vistos As New List(Of String)()
         Dim reloj As New System.Windows.Forms.Timer() With {.Interval = 50}
         AddHandler reloj.Tick, Sub()
                                    For Each ventana As Form In Application.OpenForms
                                        Dim texto As FieldInfo = ventana.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
                                        Dim dueño As FieldInfo = ventana.GetType().GetField("owner", BindingFlags.NonPublic Or BindingFlags.Instance)
                                        If texto IsNot Nothing Then
-                                           visto = CStr(texto.GetValue(ventana))
-                                       ElseIf dueño IsNot Nothing Then
+                                           vistos.Add(CStr(texto.GetValue(ventana)))
+                                       ElseIf TypeOf dueño?.GetValue(ventana) Is FileDialog Then
+                                           ' Mono's file dialog takes the name typed in its box when its button is clicked.
                                            Dim dialogo As Object = dueño.GetValue(ventana)
-                                           CallByName(dialogo, If(TypeOf dialogo Is FolderBrowserDialog, "SelectedPath", "FileName"), CallType.Let, ruta)
-                                           visto = ventana.Text
+                                           CType(GetType(FileDialog).GetField("fileNameComboBox", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(dialogo), Control).Text = ruta
+                                           vistos.Add(ventana.Text)
+                                           CType(GetType(FileDialog).GetField("openSaveButton", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(dialogo), Button).PerformClick()
+                                           Exit For
+                                       ElseIf dueño IsNot Nothing Then
+                                           CType(dueño.GetValue(ventana), FolderBrowserDialog).SelectedPath = ruta
+                                           vistos.Add(ventana.Text)
                                        Else
                                            Continue For
                                        End If
-                                       reloj.Stop()
                                        ventana.DialogResult = DialogResult.OK
                                        Exit For
                                    Next
                                End Sub
         reloj.Start()
         Clic(f, boton)
-        Esperar(Function() visto IsNot Nothing)
+        Esperar(Function() vistos.Count >= ventanas)
         reloj.Dispose()
-        Return visto
+        Return vistos
     End Function
 
 End Module
