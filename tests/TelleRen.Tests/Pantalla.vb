@@ -77,6 +77,13 @@ Public Module Pantalla
         Return completa
     End Function
 
+    ''' <summary>Saves a profile that copies a folder of one file of the test's folder.</summary>
+    Public Sub PerfilDeCopia(nombre As String)
+        Escribir("src/a.txt")
+        Directory.CreateDirectory(Junto("PerfilesRobocopy"))
+        File.WriteAllText(Junto("PerfilesRobocopy/" & nombre & ".json"), "{""Origen"":""" & Path.Combine(Carpeta, "src") & """,""Destino"":""" & Path.Combine(Carpeta, "dst") & """}")
+    End Sub
+
     Public Function Campo(Of T)(f As Form1, nombre As String) As T
         Return CType(GetType(Form1).GetField(nombre, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f), T)
     End Function

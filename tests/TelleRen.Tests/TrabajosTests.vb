@@ -328,11 +328,7 @@ Public Class TrabajosTests
                    Assert.Empty(tareas)
                    Assert.Equal("[]", File.ReadAllText(Junto("programador.json")))
                End Sub,
-               Sub()
-                   Escribir("src/a.txt")
-                   Directory.CreateDirectory(Junto("PerfilesRobocopy"))
-                   File.WriteAllText(Junto("PerfilesRobocopy/daily.json"), "{""Origen"":""" & Path.Combine(Carpeta, "src") & """,""Destino"":""" & Path.Combine(Carpeta, "dst") & """}")
-               End Sub)
+               Sub() PerfilDeCopia("daily"))
     End Sub
 
     <Fact>
