@@ -152,18 +152,19 @@ Module Program
 
         Dim recursivo As Boolean = vacias OrElse opciones.Contains("S")
         If existe AndAlso Not opciones.Contains("XX") Then
-            For Each nombre As String In Nombres(Directory.GetFiles(destino)).Where(Function(n) Coincide(n, patrones) AndAlso Not Coincide(n, excluirArchivos))
-                If File.Exists(Path.Combine(origen, nombre)) OrElse Directory.Exists(Path.Combine(origen, nombre)) Then Continue For
+            Dim enOrigen = Function(n As String) File.Exists(Path.Combine(origen, n)) OrElse Directory.Exists(Path.Combine(origen, n))
+            For Each nombre As String In Nombres(Directory.GetFiles(destino)).Where(Function(n) Coincide(n, patrones) AndAlso Not Coincide(n, excluirArchivos) AndAlso Not enOrigen(n))
+                Dim extra As String = Path.Combine(destino, nombre)
                 extras += 1
                 codigo = codigo Or 2
-                Linea("*EXTRA File", New FileInfo(Path.Combine(destino, nombre)).Length, Path.Combine(destino, nombre), "NFL")
-                If espejo AndAlso Not listar Then File.Delete(Path.Combine(destino, nombre))
+                Linea("*EXTRA File", New FileInfo(extra).Length, extra, "NFL")
+                If espejo AndAlso Not listar Then File.Delete(extra)
             Next
-            For Each nombre As String In Nombres(Directory.GetDirectories(destino)).Where(Function(n) recursivo AndAlso Not Coincide(n, excluirCarpetas))
-                If Directory.Exists(Path.Combine(origen, nombre)) OrElse File.Exists(Path.Combine(origen, nombre)) Then Continue For
+            For Each nombre As String In Nombres(Directory.GetDirectories(destino)).Where(Function(n) recursivo AndAlso Not Coincide(n, excluirCarpetas) AndAlso Not enOrigen(n))
+                Dim extra As String = Path.Combine(destino, nombre)
                 codigo = codigo Or 2
-                Linea("*EXTRA Dir", 0, Path.Combine(destino, nombre), "NDL")
-                If espejo AndAlso Not listar Then Directory.Delete(Path.Combine(destino, nombre), True)
+                Linea("*EXTRA Dir", 0, extra, "NDL")
+                If espejo AndAlso Not listar Then Directory.Delete(extra, True)
             Next
         End If
 
