@@ -1656,13 +1656,12 @@ Public Class Form1
             Case "Once"
                 Return tarea.FechaHora
             Case "Daily"
-                ' Today's date at the task's hour and minute, moved to tomorrow once that moment
-                ' is reached. Example: slot 02:30 gives today 02:30 at 01:00, and tomorrow 02:30
-                ' at 03:00.
+                ' Today's date at the task's hour and minute, which stays due once that moment is
+                ' reached. Example: slot 02:30 gives today 02:30 at 01:00, and still today 02:30
+                ' at 03:00 while no run is recorded today at or after it.
                 Dim proxima As New DateTime(ahora.Year, ahora.Month, ahora.Day, tarea.FechaHora.Hour, tarea.FechaHora.Minute, 0)
-                If proxima <= ahora Then proxima = proxima.AddDays(1)
 
-                ' A run recorded today at or after today's slot also yields tomorrow's slot.
+                ' A run recorded today at or after today's slot yields tomorrow's slot.
                 ' Example: slot 02:30 and last run today at 02:31 give tomorrow 02:30.
                 If tarea.UltimaEjecucion.HasValue Then
                     Dim ultima As DateTime = tarea.UltimaEjecucion.Value
@@ -1685,9 +1684,9 @@ Public Class Form1
                 If diferencia < 0 Then diferencia += 7
                 Dim proxima As DateTime = ahora.Date.AddDays(diferencia)
                 proxima = New DateTime(proxima.Year, proxima.Month, proxima.Day, tarea.FechaHora.Hour, tarea.FechaHora.Minute, 0)
-                ' On the target weekday with the time already passed, the result moves a full week
-                ' ahead.
-                If proxima <= ahora Then proxima = proxima.AddDays(7)
+                ' On the target weekday the slot stays due once passed, and moves a full week ahead
+                ' only once a run at or after it is recorded.
+                If proxima <= ahora AndAlso tarea.UltimaEjecucion.HasValue AndAlso tarea.UltimaEjecucion.Value >= proxima Then proxima = proxima.AddDays(7)
                 Return proxima
 
             Case "Every X minutes"
@@ -2320,8 +2319,12 @@ Public Class Form1
 
         If colaEnProceso Then Exit Sub
         colaEnProceso = True
+        ' A Cancel pressed before the queue starts stops nothing of it.
+        cancelRequested = False
         Try
-            For Each trabajo As ColaTrabajoItem In colaTrabajos
+            ' Iterates over a copy of the list, as programadorTimer_Tick does. Jobs can be added,
+            ' removed or cleared while a copy is being awaited.
+            For Each trabajo As ColaTrabajoItem In colaTrabajos.ToList()
                 ' A cancelled job leaves cancelRequested True when it returns, because it is reset
                 ' only when the next run starts, so the loop stops before the next job.
                 If cancelRequested Then Exit For
@@ -2342,8 +2345,8 @@ Public Class Form1
     ''' \\ path with a user name. Results appear in the log, not in the message.
     ''' </summary>
     Private Async Sub btnConectarUNC_Click(sender As Object, e As EventArgs)
-        Await ConectarUNCAsync(txtOrigen.Text.Trim())
-        Await ConectarUNCAsync(txtDestino.Text.Trim())
+        Await ConectarUNCAsync(txtOrigen.Text.Trim(), Nothing)
+        Await ConectarUNCAsync(txtDestino.Text.Trim(), Nothing)
         MessageBox.Show("UNC connection process started. Check the log.")
     End Sub
 
@@ -2389,8 +2392,8 @@ Public Class Form1
             ' The share sessions are opened before robocopy starts, so the copy runs with those
             ' credentials.
             If DebeUsarUNC(trabajo) Then
-                Await ConectarUNCAsync(origen)
-                Await ConectarUNCAsync(destino)
+                Await ConectarUNCAsync(origen, trabajo)
+                Await ConectarUNCAsync(destino, trabajo)
             End If
 
             Dim psi As New ProcessStartInfo()
@@ -2504,17 +2507,17 @@ Public Class Form1
     ''' Connects only paths that start with \\ and only when a user name is entered. Anything else
     ''' returns without running net.exe.
     ''' </summary>
-    Private Async Function ConectarUNCAsync(ruta As String) As Task
+    Private Async Function ConectarUNCAsync(ruta As String, trabajo As ColaTrabajoItem) As Task
         If String.IsNullOrWhiteSpace(ruta) Then Exit Function
         If Not ruta.StartsWith("\\") Then Exit Function
 
         Dim raiz As String = ExtraerRaizUNC(ruta)
         If raiz = "" Then Exit Function
 
-        ' User and password are read from the form's text boxes, not from the job, whichever
-        ' caller asks for the connection.
-        Dim usuario As String = txtUNCUsuario.Text.Trim()
-        Dim password As String = txtUNCPassword.Text
+        ' User and password are read from the form's text boxes when trabajo is Nothing, else
+        ' from the job, as DebeUsarUNC reads its flag.
+        Dim usuario As String = If(trabajo Is Nothing, txtUNCUsuario.Text, trabajo.UNCUsuario & "").Trim()
+        Dim password As String = If(trabajo Is Nothing, txtUNCPassword.Text, trabajo.UNCPassword & "")
         If usuario = "" Then Exit Function
 
         AppendLog("Connecting UNC: " & raiz)

@@ -20,6 +20,11 @@ Module Program
     Private codigo As Integer
 
     Function Main(args As String()) As Integer
+        ' Mono splits a quoted "\\server\share" of the source or destination as a shell would, into
+        ' \server\share, so the leading "\\" is put back.
+        For i As Integer = 0 To Math.Min(args.Length, 2) - 1
+            If args(i).StartsWith("\") Then args(i) = "\\" & args(i).TrimStart("\"c)
+        Next
         Try
             LeerArgumentos(args)
         Catch ex As Exception

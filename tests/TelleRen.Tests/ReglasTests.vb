@@ -59,11 +59,11 @@ Public Class ReglasTests
                    Dim hoy As Integer = (CInt(ahora.DayOfWeek) + 6) Mod 7
 
                    Assert.Equal(antes, proxima(New TareaProgramada With {.Tipo = "Once", .FechaHora = antes}))
-                   Assert.Equal(minuto(despues), proxima(New TareaProgramada With {.Tipo = "Daily", .FechaHora = despues}))
-                   Assert.Equal(minuto(antes).AddDays(1), proxima(New TareaProgramada With {.Tipo = "Daily", .FechaHora = antes}))
-                   Assert.Equal(minuto(despues).AddDays(1), proxima(New TareaProgramada With {.Tipo = "Daily", .FechaHora = despues, .UltimaEjecucion = despues}))
+                   Assert.Equal(minuto(antes), proxima(New TareaProgramada With {.Tipo = "Daily", .FechaHora = antes}))
+                   Assert.Equal(minuto(antes).AddDays(1), proxima(New TareaProgramada With {.Tipo = "Daily", .FechaHora = antes, .UltimaEjecucion = ahora}))
                    Assert.Equal(ahora.Date.AddDays(6) + minuto(antes).TimeOfDay, proxima(New TareaProgramada With {.Tipo = "Weekly", .DiaSemana = (hoy + 6) Mod 7, .FechaHora = antes}))
-                   Assert.Equal(ahora.Date.AddDays(7) + minuto(antes).TimeOfDay, proxima(New TareaProgramada With {.Tipo = "Weekly", .DiaSemana = hoy, .FechaHora = antes}))
+                   Assert.Equal(ahora.Date + minuto(antes).TimeOfDay, proxima(New TareaProgramada With {.Tipo = "Weekly", .DiaSemana = hoy, .FechaHora = antes}))
+                   Assert.Equal(ahora.Date.AddDays(7) + minuto(antes).TimeOfDay, proxima(New TareaProgramada With {.Tipo = "Weekly", .DiaSemana = hoy, .FechaHora = antes, .UltimaEjecucion = ahora}))
                    Assert.Equal(despues, proxima(New TareaProgramada With {.Tipo = "Every X minutes", .FechaHora = despues, .IntervaloMinutos = 30}))
                    Assert.Equal(antes.AddMinutes(30), proxima(New TareaProgramada With {.Tipo = "Every X minutes", .FechaHora = despues, .IntervaloMinutos = 30, .UltimaEjecucion = antes}))
                    Assert.Equal(DateTime.MinValue, proxima(New TareaProgramada With {.Tipo = "daily", .FechaHora = antes}))
@@ -86,8 +86,10 @@ Public Class ReglasTests
                    Dim vencida As New TareaProgramada With {.Nombre = "due", .Perfil = "p", .Tipo = "Once", .FechaHora = DateTime.Now.AddHours(-1), .Activa = True}
                    Dim futura As New TareaProgramada With {.Nombre = "later", .Perfil = "p", .Tipo = "Once", .FechaHora = DateTime.Now.AddHours(1), .Activa = True}
                    Dim huerfana As New TareaProgramada With {.Nombre = "orphan", .Perfil = "gone", .Tipo = "Once", .FechaHora = DateTime.Now.AddHours(-1), .Activa = True}
+                   Dim diaria As New TareaProgramada With {.Nombre = "daily", .Perfil = "p", .Tipo = "Daily", .FechaHora = DateTime.Today, .Activa = True}
                    tareas.Add(vencida)
                    tareas.Add(futura)
+                   tareas.Add(diaria)
                    tareas.Add(huerfana)
                    Llamar(f, "programadorTimer_Tick", Nothing, EventArgs.Empty)
                    Esperar(Function() Not Campo(Of Boolean)(f, "programadorEnEjecucion"))
@@ -99,7 +101,10 @@ Public Class ReglasTests
                    Assert.False(huerfana.UltimaEjecucion.HasValue)
                    Assert.True(huerfana.Activa)
                    Assert.Contains("ERROR: Scheduled task profile does not exist: gone", Campo(Of RichTextBox)(f, "txtLog").Text)
-                   Assert.Equal(1, Campo(Of BindingList(Of HistorialItem))(f, "historial").Count)
+                   ' A Daily task whose slot passed today runs, and stays active.
+                   Assert.True(diaria.UltimaEjecucion.HasValue)
+                   Assert.True(diaria.Activa)
+                   Assert.Equal(2, Campo(Of BindingList(Of HistorialItem))(f, "historial").Count)
 
                    ' A manual Once run keeps its task active.
                    Dim grid As DataGridView = Campo(Of DataGridView)(f, "dgvProgramador")

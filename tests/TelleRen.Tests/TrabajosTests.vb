@@ -153,6 +153,12 @@ Public Class TrabajosTests
                    Assert.Equal("Cancelled by user", Texto(f, "lblEstado").Text)
                    Assert.Equal("-1", Historial(f).Single().ExitCode)
                    Assert.Equal({"Cancelled", "Pending"}, Cola(f).Select(Function(t) t.Estado))
+
+                   ' The Cancel stops nothing of the next queue run.
+                   File.Delete(Path.Combine(Carpeta, "src/pipe"))
+                   Clic(f, "btnEjecutarCola")
+                   Esperar(Function() Not Campo(Of Boolean)(f, "colaEnProceso"))
+                   Assert.Equal({"Completed", "Completed"}, Cola(f).Select(Function(t) t.Estado))
                End Sub)
     End Sub
 
@@ -231,9 +237,11 @@ Public Class TrabajosTests
                    Assert.Equal(2, Cola(f).Count)
 
                    Clic(f, "btnEjecutarCola")
+                   ' A job added while the queue runs waits for the next run.
+                   Clic(f, "btnAñadirCola")
                    Esperar(Function() Not Campo(Of Boolean)(f, "colaEnProceso"))
-                   Assert.Equal({"Completed", "Error"}, Cola(f).Select(Function(t) t.Estado))
-                   Assert.Equal({"1", "16"}, Cola(f).Select(Function(t) t.ExitCode))
+                   Assert.Equal({"Completed", "Error", "Pending"}, Cola(f).Select(Function(t) t.Estado))
+                   Assert.Equal({"1", "16", "-"}, Cola(f).Select(Function(t) t.ExitCode))
                    Assert.Equal("Copied=2 | Skipped=0 | Failed=0 | Extras=0", Cola(f)(0).Resumen)
                    Assert.Equal(Color.FromArgb(240, 253, 244), grid.Rows(0).DefaultCellStyle.BackColor)
                    Assert.Equal(Color.FromArgb(254, 242, 242), grid.Rows(1).DefaultCellStyle.BackColor)
@@ -241,7 +249,7 @@ Public Class TrabajosTests
                    ' The completed job is skipped; the failed one runs again.
                    Clic(f, "btnEjecutarCola")
                    Esperar(Function() Not Campo(Of Boolean)(f, "colaEnProceso"))
-                   Assert.Equal({"16", "16", "1"}, Historial(f).Select(Function(h) h.ExitCode))
+                   Assert.Equal({"16", "16", "16", "1"}, Historial(f).Select(Function(h) h.ExitCode))
 
                    Clic(f, "btnLimpiarCola")
                    Assert.Empty(Cola(f))
@@ -269,6 +277,17 @@ Public Class TrabajosTests
                    Correr(f, "btnCopiar")
                    Assert.Contains("Connecting UNC: \\srv\data", Texto(f, "txtLog").Text)
                    Assert.Contains("The command completed successfully.", Texto(f, "txtLog").Text)
+
+                   ' A queued job connects with its own user, whatever the boxes hold when it runs.
+                   Texto(f, "txtUNCUsuario").Text = "luis"
+                   Clic(f, "btnAñadirCola")
+                   Texto(f, "txtUNCUsuario").Text = ""
+                   Texto(f, "txtUNCPassword").Text = ""
+                   Clic(f, "btnEjecutarCola")
+                   Esperar(Function() Not Campo(Of Boolean)(f, "colaEnProceso"))
+                   Assert.Contains("Connecting UNC: \\srv\data", Texto(f, "txtLog").Text)
+                   Dim net As String = Environment.GetEnvironmentVariable("PATH").Split(Path.PathSeparator).First(Function(d) File.Exists(Path.Combine(d, "net.exe")))
+                   Assert.Contains("\\srv\data luis", File.ReadAllText(Path.Combine(net, "net-connections.txt")))
                End Sub)
     End Sub
 
