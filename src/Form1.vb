@@ -15,6 +15,12 @@ Public Class Form1
     ''' </summary>
     Private roboProcess As Process = Nothing
     ''' <summary>
+    ''' Lets one robocopy run go at a time. A run from the screen, the queue or the scheduler that
+    ''' starts while another is running waits for it, so roboProcess, cancelRequested and the log
+    ''' always belong to the run in progress.
+    ''' </summary>
+    Private ejecucionRobocopy As New Threading.SemaphoreSlim(1, 1)
+    ''' <summary>
     ''' Set by Cancel and read after the process ends and before each queue job. Each new run resets
     ''' it.
     ''' </summary>
@@ -1538,7 +1544,15 @@ Public Class Form1
 
         Dim tarea As TareaProgramada = TryCast(dgvProgramador.CurrentRow.DataBoundItem, TareaProgramada)
         If tarea Is Nothing Then Exit Sub
+        Dim indice As Integer = tareasProgramadas.IndexOf(tarea)
         tareasProgramadas.Remove(tarea)
+        ' An open edit keeps pointing at its own task: the index moves down when an earlier task
+        ' goes, and deleting the task being edited ends the edit.
+        If indice = indiceTareaEditando Then
+            LimpiarEditorTarea()
+        ElseIf indice < indiceTareaEditando Then
+            indiceTareaEditando -= 1
+        End If
         GuardarProgramador()
         AjustarGridProgramador()
         ActualizarColumnaProximaEjecucion()
@@ -1843,7 +1857,7 @@ Public Class Form1
 
         Dim sb As New StringBuilder()
         ' Source and destination are quoted so that paths with spaces stay single arguments.
-        sb.Append(String.Format("""{0}"" ""{1}""", origen, destino))
+        sb.Append(Quote(origen) & " " & Quote(destino))
         ' A blank filter becomes *.*, so robocopy always receives a file pattern after the two
         ' paths.
         sb.Append(" " & If(String.IsNullOrWhiteSpace(filtro), "*.*", filtro))
@@ -1912,14 +1926,14 @@ Public Class Form1
         If archivos.Count > 0 Then
             sb.Append(" /XF")
             For Each item In archivos
-                sb.Append(String.Format(" ""{0}""", item))
+                sb.Append(" " & Quote(item))
             Next
         End If
 
         If carpetas.Count > 0 Then
             sb.Append(" /XD")
             For Each item In carpetas
-                sb.Append(String.Format(" ""{0}""", item))
+                sb.Append(" " & Quote(item))
             Next
         End If
     End Sub
@@ -1962,10 +1976,12 @@ Public Class Form1
 
     ''' <summary>
     ''' Removes embedded double quotes rather than escaping them, so the value always stays one
-    ''' quoted argument. A password containing a quote is sent without that character.
+    ''' quoted argument. A password containing a quote is sent without that character. Backslashes
+    ''' that end the value are doubled, so they cannot escape the closing quote: C:\ gives "C:\\".
     ''' </summary>
     Private Function Quote(valor As String) As String
-        Return """" & valor.Replace("""", "") & """"
+        Dim limpio As String = valor.Replace("""", "")
+        Return """" & limpio & New String("\"c, limpio.Length - limpio.TrimEnd("\"c).Length) & """"
     End Function
 
     ''' <summary>
@@ -2003,9 +2019,12 @@ Public Class Form1
     ''' <summary>
     ''' Returns the first word after the first colon of the first line starting with the key and ":"
     ''' or " :", ignoring case, once the "[HH:mm:ss]" that AppendLog adds is passed. Example:
-    ''' "[10:00:00] Copied : 12 files" gives "12". No matching line gives "".
+    ''' "[10:00:00] Copied : 12 files" gives "12". Robocopy's own summary is a table instead: the
+    ''' key's column of the "Total Copied Skipped Mismatch FAILED Extras" header is read in the
+    ''' "Files :" row below it. No matching line gives "".
     ''' </summary>
     Private Function BuscarValorResumen(log As String, clave As String) As String
+        Dim columna As Integer = -1
         Using sr As New StringReader(log)
             Dim linea As String = sr.ReadLine()
             Do While linea IsNot Nothing
@@ -2016,6 +2035,9 @@ Public Class Form1
                         Return partes(1).Trim().Split(" "c)(0).Trim()
                     End If
                 End If
+                Dim palabras As String() = t.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
+                If palabras.Length > 0 AndAlso palabras(0) = "Total" Then columna = Array.FindIndex(palabras, Function(p) p.Equals(clave, StringComparison.OrdinalIgnoreCase))
+                If columna >= 0 AndAlso palabras.Length > columna + 2 AndAlso palabras(0) = "Files" AndAlso palabras(1) = ":" Then Return palabras(columna + 2)
                 linea = sr.ReadLine()
             Loop
         End Using
@@ -2170,7 +2192,7 @@ Public Class Form1
 
     ''' <summary>
     ''' Captures every screen setting as typed, including the UNC user and password. This is the
-    ''' content written to the profile JSON.
+    ''' content written to the profile JSON, where GuardarPerfil stores the password protected.
     ''' </summary>
     Private Function ObtenerPerfilDesdePantalla() As RobocopyPerfil
         Return New RobocopyPerfil() With {
@@ -2242,7 +2264,12 @@ Public Class Form1
         txtUNCPassword.Text = perfil.UNCPassword
     End Sub
 
+    ''' <summary>
+    ''' The share password is written only protected for the current Windows user, never as typed.
+    ''' </summary>
     Private Sub GuardarPerfil(perfil As RobocopyPerfil, path As String)
+        perfil.UNCPasswordProtegida = Convert.ToBase64String(ProtectedData.Protect(Encoding.UTF8.GetBytes(perfil.UNCPassword & ""), Nothing, DataProtectionScope.CurrentUser))
+        perfil.UNCPassword = Nothing
         Using fs As New FileStream(path, FileMode.Create)
             Dim serializer As New DataContractJsonSerializer(GetType(RobocopyPerfil))
             serializer.WriteObject(fs, perfil)
@@ -2251,7 +2278,10 @@ Public Class Form1
     Private Function CargarPerfil(path As String) As RobocopyPerfil
         Using fs As New FileStream(path, FileMode.Open)
             Dim serializer As New DataContractJsonSerializer(GetType(RobocopyPerfil))
-            Return DirectCast(serializer.ReadObject(fs), RobocopyPerfil)
+            Dim perfil As RobocopyPerfil = DirectCast(serializer.ReadObject(fs), RobocopyPerfil)
+            ' A profile saved before the password was protected keeps it in UNCPassword.
+            If perfil.UNCPasswordProtegida IsNot Nothing Then perfil.UNCPassword = Encoding.UTF8.GetString(ProtectedData.Unprotect(Convert.FromBase64String(perfil.UNCPasswordProtegida), Nothing, DataProtectionScope.CurrentUser))
+            Return perfil
         End Using
     End Function
 
@@ -2370,6 +2400,8 @@ Public Class Form1
     ''' they also go to its Estado, ExitCode and Resumen.
     ''' </summary>
     Private Async Function EjecutarRobocopyAsync(simulacion As Boolean, trabajo As ColaTrabajoItem) As Task
+        ' Waits for a run already in progress. The Finally below lets the next one go.
+        Await ejecucionRobocopy.WaitAsync()
         ' Reset at the start of every run, so a Cancel applies only to the run in progress or to
         ' the rest of a queue.
         cancelRequested = False
@@ -2377,7 +2409,6 @@ Public Class Form1
         Dim origen As String = If(trabajo Is Nothing, txtOrigen.Text.Trim(), trabajo.Origen)
         Dim destino As String = If(trabajo Is Nothing, txtDestino.Text.Trim(), trabajo.Destino)
 
-        txtComando.Text = ConstruirComando(simulacion, trabajo)
         ' The log is cleared first so that ParsearResumen sees only this run's output. During a
         ' queue or scheduled run, the earlier job's text is therefore gone and only its history
         ' row remains.
@@ -2389,6 +2420,8 @@ Public Class Form1
         lblExitCode.Text = "ExitCode: running"
 
         Try
+            ' A blank source or destination throws here, and the Catch below reports it.
+            txtComando.Text = ConstruirComando(simulacion, trabajo)
             ' The share sessions are opened before robocopy starts, so the copy runs with those
             ' credentials.
             If DebeUsarUNC(trabajo) Then
@@ -2407,6 +2440,7 @@ Public Class Form1
             psi.StandardOutputEncoding = Encoding.Default
             psi.StandardErrorEncoding = Encoding.Default
 
+            If roboProcess IsNot Nothing Then roboProcess.Dispose()
             roboProcess = New Process()
             roboProcess.StartInfo = psi
             roboProcess.EnableRaisingEvents = True
@@ -2487,8 +2521,8 @@ Public Class Form1
             Dim origenError As String = If(trabajo Is Nothing, txtOrigen.Text.Trim(), trabajo.Origen)
             Dim destinoError As String = If(trabajo Is Nothing, txtDestino.Text.Trim(), trabajo.Destino)
 
-            ' 999 marks a failure to connect or start robocopy. It is at least 8, so the history
-            ' grid paints it as an error.
+            ' 999 marks a failure to build the command, connect or start robocopy. It is at least 8,
+            ' so the history grid paints it as an error.
             AñadirHistorial(simulacion, 999, ex.Message, origenError, destinoError)
 
             If trabajo IsNot Nothing Then
@@ -2500,6 +2534,8 @@ Public Class Form1
 
             AjustarGridHistorial()
             AjustarGridCola()
+        Finally
+            ejecucionRobocopy.Release()
         End Try
     End Function
 

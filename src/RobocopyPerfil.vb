@@ -39,5 +39,10 @@ Public Class RobocopyPerfil
     <DataMember> Public Property SinProgreso As Boolean
     <DataMember> Public Property UsarCredencialesUNC As Boolean
     <DataMember> Public Property UNCUsuario As String
+    ''' <summary>
+    ''' Saved profiles leave UNCPassword empty and hold the password in UNCPasswordProtegida,
+    ''' protected for the current Windows user. An older profile keeps it here as typed.
+    ''' </summary>
     <DataMember> Public Property UNCPassword As String
+    <DataMember> Public Property UNCPasswordProtegida As String
 End Class

@@ -1,7 +1,7 @@
 ' Working replacement for Windows' robocopy.exe, which these machines lack. It copies for real
 ' with System.IO and reads its arguments as Form1.ConstruirArgumentos writes them:
-' "SOURCE" "DEST" patterns... switches... Its summary lines are the ones Form1.ParsearResumen
-' reads, and its exit code the one Form1.InterpretarExitCode reads.
+' "SOURCE" "DEST" patterns... switches... Its summary is robocopy's table, whose Files row
+' Form1.ParsearResumen reads, and its exit code the one Form1.InterpretarExitCode reads.
 Imports System.IO
 Imports System.Text.RegularExpressions
 Imports System.Threading
@@ -16,7 +16,7 @@ Module Program
     Private reintentos As Integer = 1000000
     Private espera As Integer = 30
     Private log As StreamWriter
-    Private copiados, omitidos, fallidos, extras As Integer
+    Private copiados, omitidos, desiguales, fallidos, extras As Integer
     Private codigo As Integer
 
     Function Main(args As String()) As Integer
@@ -47,10 +47,8 @@ Module Program
             ProcesarCarpeta(args(0), args(1), True)
 
             Escribir(New String("-"c, 78))
-            Escribir("   Copied : " & copiados)
-            Escribir("  Skipped : " & omitidos)
-            Escribir("   Failed : " & fallidos)
-            Escribir("   Extras : " & extras)
+            Escribir("               Total    Copied   Skipped  Mismatch    FAILED    Extras")
+            Escribir(String.Format("   Files :{0,10}{1,10}{2,10}{3,10}{4,10}{5,10}", copiados + omitidos + desiguales + fallidos, copiados, omitidos, desiguales, fallidos, extras))
             If copiados > 0 Then codigo = codigo Or 1
             If fallidos > 0 Then codigo = codigo Or 8
             Return codigo
@@ -126,6 +124,7 @@ Module Program
             Dim tamaño As Long = New FileInfo(archivoOrigen).Length
             If Directory.Exists(archivoDestino) Then
                 Linea("*Mismatch", tamaño, archivoOrigen, "NFL")
+                desiguales += 1
                 codigo = codigo Or 4
                 Continue For
             End If

@@ -35,6 +35,10 @@ Public Class ReglasTests
                    Assert.Equal("The summary could not be parsed automatically", Llamar(f, "ParsearResumen", "[10:00:00] Started" & NL & "[10:00:01] Ended"))
                    Assert.Equal("Copied=12 | Skipped=0 | Failed=0 | Extras=3",
                                 Llamar(f, "ParsearResumen", "[10:00:00] Files : *.*" & NL & "[10:00:00]    Copied : 12 files" & NL & "[10:00:00] extras: 3" & NL & "[10:00:01] Copied : 99"))
+                   ' Robocopy's own table: the Files row, past the header's "Files : *.*" and the Dirs row.
+                   Assert.Equal("Copied=3 | Skipped=1 | Failed=0 | Extras=2",
+                                Llamar(f, "ParsearResumen", "[10:00:00]     Files : *.*" & NL & "[10:00:01]                Total    Copied   Skipped  Mismatch    FAILED    Extras" & NL &
+                                       "[10:00:01]     Dirs :         2         1         1         0         0         0" & NL & "[10:00:01]    Files :         4         3         1         0         0         2"))
                End Sub)
     End Sub
 

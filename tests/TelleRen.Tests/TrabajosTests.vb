@@ -101,6 +101,17 @@ Public Class TrabajosTests
                    Assert.Equal("Yes", fila.Simulacion)
                    Assert.Equal("1", fila.ExitCode)
                    Assert.Equal("Copied=2 | Skipped=0 | Failed=0 | Extras=0", fila.Resumen)
+
+                   ' A destination ending in a backslash stays one argument.
+                   Texto(f, "txtDestino").Text = destino & "\"
+                   Correr(f, "btnSimular")
+                   Assert.Equal("ExitCode: 1", Texto(f, "lblExitCode").Text)
+                   ' A blank source is reported as a failed run.
+                   Texto(f, "txtOrigen").Text = " "
+                   Correr(f, "btnSimular")
+                   Assert.Equal("Error", Texto(f, "lblEstado").Text)
+                   Assert.Equal({"999", "1", "1"}, Historial(f).Select(Function(h) h.ExitCode))
+                   Assert.Equal("You must specify source and destination.", Historial(f)(0).Resumen)
                End Sub)
     End Sub
 
@@ -127,8 +138,9 @@ Public Class TrabajosTests
                    Assert.False(File.Exists(Path.Combine(destino, "skip.tmp")))
                    Assert.False(Directory.Exists(Path.Combine(destino, "temp")))
                    Assert.False(File.Exists(Path.Combine(destino, "extra.txt")))
-                   Assert.Contains("Copied : 2", File.ReadAllText(Path.Combine(Carpeta, "copy.log")))
-                   Assert.Contains("Copied : 2", Texto(f, "txtLog").Text)
+                   Dim fila As String = "   Files :         3         2         1         0         0         1"
+                   Assert.Contains(fila, File.ReadAllText(Path.Combine(Carpeta, "copy.log")))
+                   Assert.Contains(fila, Texto(f, "txtLog").Text)
                    Assert.Equal("ExitCode: 3", Texto(f, "lblExitCode").Text)
                    Assert.Equal("Copied + extras detected", Texto(f, "lblEstado").Text)
                    Assert.Equal("Summary: Copied=2 | Skipped=1 | Failed=0 | Extras=1", Texto(f, "lblResumen").Text)
@@ -159,7 +171,20 @@ Public Class TrabajosTests
                    Clic(f, "btnEjecutarCola")
                    Esperar(Function() Not Campo(Of Boolean)(f, "colaEnProceso"))
                    Assert.Equal({"Completed", "Completed"}, Cola(f).Select(Function(t) t.Estado))
-               End Sub)
+
+                   ' A task that comes due while a copy runs waits for it, and Cancel stops the copy.
+                   Dim lenta As String = Directory.CreateDirectory(Path.Combine(Carpeta, "slow")).FullName
+                   Process.Start("mkfifo", Path.Combine(lenta, "pipe")).WaitForExit()
+                   Texto(f, "txtOrigen").Text = lenta
+                   Clic(f, "btnCopiar")
+                   Esperar(Function() Texto(f, "txtLog").Text.Contains("pipe"))
+                   Campo(Of BindingList(Of TareaProgramada))(f, "tareasProgramadas").Add(New TareaProgramada With {.Perfil = "p", .Tipo = "Once", .FechaHora = DateTime.Now.AddHours(-1), .Activa = True})
+                   Llamar(f, "programadorTimer_Tick", Nothing, EventArgs.Empty)
+                   Clic(f, "btnCancelar")
+                   Esperar(Function() Not Campo(Of Boolean)(f, "programadorEnEjecucion"))
+                   Assert.Equal({"0", "-1"}, Historial(f).Take(2).Select(Function(h) h.ExitCode))
+               End Sub,
+               Sub() PerfilDeCopia("p"))
     End Sub
 
     <Fact>
@@ -201,18 +226,21 @@ Public Class TrabajosTests
                    Assert.Equal("Enter a profile name.", Responder(f, "btnGuardarPerfil").Single())
                    Texto(f, "txtNombrePerfil").Text = "daily"
                    Texto(f, "txtOrigen").Text = "/data"
+                   Texto(f, "txtUNCPassword").Text = "secret"
                    nudHilos.Value = 8
                    espejo.Checked = True
                    Assert.Equal("Profile saved successfully.", Responder(f, "btnGuardarPerfil").Single())
-                   Assert.True(File.Exists(Junto("PerfilesRobocopy/daily.json")))
+                   Assert.DoesNotContain("secret", File.ReadAllText(Junto("PerfilesRobocopy/daily.json")))
                    Assert.Equal("daily", Campo(Of ComboBox)(f, "cmbPerfiles").SelectedItem)
                    Assert.Equal({"daily"}, Campo(Of ComboBox)(f, "cmbPerfilProgramacion").Items.Cast(Of String)())
 
                    Texto(f, "txtOrigen").Text = "/other"
+                   Texto(f, "txtUNCPassword").Text = ""
                    nudHilos.Value = 4
                    espejo.Checked = False
                    Assert.Equal("Profile loaded successfully.", Responder(f, "btnCargarPerfil").Single())
                    Assert.Equal("/data", Texto(f, "txtOrigen").Text)
+                   Assert.Equal("secret", Texto(f, "txtUNCPassword").Text)
                    Assert.Equal(8D, nudHilos.Value)
                    Assert.True(espejo.Checked)
 
@@ -346,6 +374,19 @@ Public Class TrabajosTests
                    Clic(f, "btnEliminarTarea")
                    Assert.Empty(tareas)
                    Assert.Equal("[]", File.ReadAllText(Junto("programador.json")))
+
+                   ' An edit open while an earlier task is deleted is saved into its own task.
+                   For Each nombre As String In {"A", "B", "C"}
+                       Texto(f, "txtNombreTarea").Text = nombre
+                       Clic(f, "btnAñadirTarea")
+                   Next
+                   grid.CurrentCell = grid.Rows(1).Cells("Nombre")
+                   Llamar(f, "dgvProgramador_CellDoubleClick", grid, New DataGridViewCellEventArgs(0, 1))
+                   grid.CurrentCell = grid.Rows(0).Cells("Nombre")
+                   Clic(f, "btnEliminarTarea")
+                   Texto(f, "txtNombreTarea").Text = "B2"
+                   Clic(f, "btnGuardarCambiosTarea")
+                   Assert.Equal({"B2", "C"}, tareas.Select(Function(t) t.Nombre))
                End Sub,
                Sub() PerfilDeCopia("daily"))
     End Sub
