@@ -430,8 +430,6 @@ Public Class Form1
         pnl.AutoScroll = True
         pnl.BackColor = Color.White
 
-        Dim contenido = pnl
-
         ' A top-docked, auto-sized table inside an AutoScroll panel lets the fields scroll when
         ' the group box is shorter than its contents.
         Dim main As New TableLayoutPanel() With {
@@ -488,9 +486,9 @@ Public Class Form1
 
         main.Controls.Add(tbl, 0, 0)
         main.Controls.Add(lblPista, 0, 1)
-        contenido.Controls.Add(main)
+        pnl.Controls.Add(main)
 
-        gb.Controls.Add(contenido)
+        gb.Controls.Add(pnl)
         Return gb
     End Function
 
@@ -589,8 +587,6 @@ Public Class Form1
         pnl.AutoScroll = True
         pnl.BackColor = Color.White
 
-        Dim contenido = pnl
-
         Dim main As New TableLayoutPanel() With {
             .Dock = DockStyle.Top,
             .AutoSize = True,
@@ -674,9 +670,9 @@ Public Class Form1
 
         main.Controls.Add(tbl, 0, 0)
         main.Controls.Add(lblInfoRed, 0, 1)
-        contenido.Controls.Add(main)
+        pnl.Controls.Add(main)
 
-        gb.Controls.Add(contenido)
+        gb.Controls.Add(pnl)
         Return gb
     End Function
 
@@ -689,8 +685,6 @@ Public Class Form1
         }
         pnl.AutoScroll = True
         pnl.BackColor = Color.White
-
-        Dim contenido = pnl
 
         Dim main As New TableLayoutPanel() With {
             .Dock = DockStyle.Top,
@@ -746,9 +740,9 @@ Public Class Form1
 
         main.Controls.Add(flowButtons, 0, 0)
         main.Controls.Add(tblState, 0, 1)
-        contenido.Controls.Add(main)
+        pnl.Controls.Add(main)
 
-        gb.Controls.Add(contenido)
+        gb.Controls.Add(pnl)
         Return gb
     End Function
 
@@ -800,8 +794,6 @@ Public Class Form1
         }
         pnl.AutoScroll = True
         pnl.BackColor = Color.White
-
-        Dim contenido = pnl
 
         Dim main As New TableLayoutPanel() With {
             .Dock = DockStyle.Top,
@@ -900,9 +892,9 @@ Public Class Form1
         main.Controls.Add(tbl, 0, 0)
         main.Controls.Add(flowBotones, 0, 1)
         main.Controls.Add(dgvProgramador, 0, 2)
-        contenido.Controls.Add(main)
+        pnl.Controls.Add(main)
 
-        gb.Controls.Add(contenido)
+        gb.Controls.Add(pnl)
         Return gb
     End Function
 
@@ -1679,9 +1671,8 @@ Public Class Form1
                 ' Example: slot 02:30 and last run today at 02:31 give tomorrow 02:30.
                 If tarea.UltimaEjecucion.HasValue Then
                     Dim ultima As DateTime = tarea.UltimaEjecucion.Value
-                    Dim limite As DateTime = New DateTime(ahora.Year, ahora.Month, ahora.Day, tarea.FechaHora.Hour, tarea.FechaHora.Minute, 0)
-                    If ultima.Date = limite.Date AndAlso ultima >= limite Then
-                        proxima = limite.AddDays(1)
+                    If ultima.Date = proxima.Date AndAlso ultima >= proxima Then
+                        proxima = proxima.AddDays(1)
                     End If
                 End If
                 Return proxima
@@ -2518,12 +2509,9 @@ Public Class Form1
             lblResumen.Text = "Summary: error"
             AppendLog("ERROR: " & ex.Message)
 
-            Dim origenError As String = If(trabajo Is Nothing, txtOrigen.Text.Trim(), trabajo.Origen)
-            Dim destinoError As String = If(trabajo Is Nothing, txtDestino.Text.Trim(), trabajo.Destino)
-
             ' 999 marks a failure to build the command, connect or start robocopy. It is at least 8,
             ' so the history grid paints it as an error.
-            AñadirHistorial(simulacion, 999, ex.Message, origenError, destinoError)
+            AñadirHistorial(simulacion, 999, ex.Message, origen, destino)
 
             If trabajo IsNot Nothing Then
                 trabajo.Estado = "Error"
